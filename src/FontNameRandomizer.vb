@@ -182,11 +182,13 @@ Public NotInheritable Class FontNameRandomizer
 
     Private Shared Function ChooseEncoding(ByVal uPlatformID As UInteger, ByVal uEncodingID As UInteger) As Encoding
         ' Key is (platform << 16) Or encoding, e.g. platform 3, encoding 1 gives &H30001. Matches
-        ' are decoded as UTF-16 big-endian and every other pair as the system ANSI code page.
+        ' are decoded as UTF-16 big-endian and every other pair as the current culture's ANSI code
+        ' page, which .NET serves once its code-page provider is registered.
         If Array.IndexOf(_unicodeIDs, Convert.ToUInt32(uPlatformID) << 16 Or Convert.ToUInt32(uEncodingID)) > -1 Then
             Return Encoding.BigEndianUnicode
         End If
-        Return Encoding.[Default]
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+        Return Encoding.GetEncoding(CultureInfo.CurrentCulture.TextInfo.ANSICodePage)
     End Function
 
     Private Shared Function TransformString(ByVal str As String, ByVal key As Byte()) As String

@@ -1,30 +1,33 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Text
 Imports SubsetFont
 Imports Xunit
 
 Public Class FontNameRandomizerTests
-    ' The test font holds 'head' at 44 and 'name' at 56; the name table's strings begin at 122.
+    ' The test font holds 'head' at 44 and 'name' at 56; the name table's strings begin at 134.
     Private Const NameOffset As Integer = 56
-    Private Const Storage As Integer = 122
+    Private Const Storage As Integer = 134
 
     ''' <summary>
-    ''' Builds a font of two tables whose names are the family "Test" (Mac and Windows, the latter
-    ''' shared by two records), "Test Bold" (ID 4) and "Test-Bold" (ID 6).
+    ''' Builds a font of two tables whose names are a Mac copyright "Café" with a byte above &amp;H7F,
+    ''' the family "Test" (Mac and Windows, the latter shared by two records), "Test Bold" (ID 4) and
+    ''' "Test-Bold" (ID 6).
     ''' </summary>
     Private Shared Function BuildFont() As Byte()
-        Dim strings = {Encoding.ASCII.GetBytes("Test"), Encoding.BigEndianUnicode.GetBytes("Test"),
+        Dim strings = {Encoding.Latin1.GetBytes("Café"), Encoding.ASCII.GetBytes("Test"), Encoding.BigEndianUnicode.GetBytes("Test"),
                        Encoding.BigEndianUnicode.GetBytes("Test Bold"), Encoding.BigEndianUnicode.GetBytes("Test-Bold")}
         ' Platform, encoding, language, name ID and the index of the string.
         Dim records As Integer()() = {
-            New Integer() {1, 0, 0, 1, 0},
-            New Integer() {3, 1, &H409, 1, 1},
-            New Integer() {3, 1, &H407, 1, 1},
-            New Integer() {3, 1, &H409, 4, 2},
-            New Integer() {3, 1, &H409, 6, 3}}
+            New Integer() {1, 0, 0, 0, 0},
+            New Integer() {1, 0, 0, 1, 1},
+            New Integer() {3, 1, &H409, 1, 2},
+            New Integer() {3, 1, &H407, 1, 2},
+            New Integer() {3, 1, &H409, 4, 3},
+            New Integer() {3, 1, &H409, 6, 4}}
         Dim name As New List(Of Byte)()
         Words(name, 0, records.Length, 6 + 12 * records.Length)
-        Dim offsets = {0, 4, 12, 30}
+        Dim offsets = {0, 4, 8, 16, 34}
         For Each r In records
             Words(name, r(0), r(1), r(2), r(3), strings(r(4)).Length, offsets(r(4)))
         Next
@@ -57,17 +60,21 @@ Public Class FontNameRandomizerTests
 
     <Fact>
     Public Sub RandomizeReplacesNamesAndFixesChecksums()
+        ' Mac strings are read in the culture's ANSI code page; the invariant culture gives 1252.
+        CultureInfo.CurrentCulture = CultureInfo.InvariantCulture
         Dim font = BuildFont()
         Dim changes = FontNameRandomizer.Randomize(font)
 
         Dim change = Assert.Single(changes)
         Assert.Equal("Test", change.Key)
         Assert.Matches("^[a-zA-Z]{4}$", change.Value)
-        Assert.Equal(change.Value, Encoding.ASCII.GetString(font, Storage, 4))
+        ' The copyright keeps its bytes, so nothing is written over the Mac family after it.
+        Assert.Equal(Encoding.Latin1.GetBytes("Café"), font.Skip(Storage).Take(4))
+        Assert.Equal(change.Value, Encoding.ASCII.GetString(font, Storage + 4, 4))
         ' The Windows family string is shared by two records and changed once.
-        Assert.Equal(change.Value, Encoding.BigEndianUnicode.GetString(font, Storage + 4, 8))
-        Assert.Equal(change.Value & " Bold", Encoding.BigEndianUnicode.GetString(font, Storage + 12, 18))
-        Assert.NotEqual("Test-Bold", Encoding.BigEndianUnicode.GetString(font, Storage + 30, 18))
+        Assert.Equal(change.Value, Encoding.BigEndianUnicode.GetString(font, Storage + 8, 8))
+        Assert.Equal(change.Value & " Bold", Encoding.BigEndianUnicode.GetString(font, Storage + 16, 18))
+        Assert.NotEqual("Test-Bold", Encoding.BigEndianUnicode.GetString(font, Storage + 34, 18))
         ' The name table's directory checksum sits at 32.
         Assert.Equal(Sum(font, NameOffset, font.Length - NameOffset), Sum(font, 32, 4))
         Assert.Equal(&HB1B0AFBAUI, Sum(font, 0, font.Length))
