@@ -11,7 +11,7 @@ Public NotInheritable Class FontNameRandomizer
     ''' Each entry packs a platform ID in the high 16 bits and an encoding ID in the low 16 bits,
     ''' e.g. &amp;H30001 is platform 3, encoding 1.
     ''' </summary>
-    Private Shared _unicodeIDs As UInteger() = New UInteger() {0%, &H20001%, &H30001%}
+    Private Shared _unicodeIDs As UInteger() = New UInteger() {0%, &H3%, &H20001%, &H30000%, &H30001%}
     Private Const TTF_CHECKSUM_MAGIC_NUMBER As ULong = &HB1B0AFBAUL
 
     Public Shared Function Randomize(ByVal data As Byte()) As Dictionary(Of String, String)

@@ -12,19 +12,19 @@ Public Class FontNameRandomizerTests
     ''' <summary>
     ''' Builds a font of two tables whose names are a Mac copyright "Café" with a byte above &amp;H7F,
     ''' the family "Test" (Mac and Windows, the latter shared by two records), "Test Bold" (ID 4) and
-    ''' "Test-Bold" (ID 6).
+    ''' "Test-Bold" (ID 6). The UTF-16 records take the given platform and encoding.
     ''' </summary>
-    Private Shared Function BuildFont() As Byte()
+    Private Shared Function BuildFont(Optional ByVal platform As Integer = 3, Optional ByVal encodingID As Integer = 1) As Byte()
         Dim strings = {Encoding.Latin1.GetBytes("Café"), Encoding.ASCII.GetBytes("Test"), Encoding.BigEndianUnicode.GetBytes("Test"),
                        Encoding.BigEndianUnicode.GetBytes("Test Bold"), Encoding.BigEndianUnicode.GetBytes("Test-Bold")}
         ' Platform, encoding, language, name ID and the index of the string.
         Dim records As Integer()() = {
             New Integer() {1, 0, 0, 0, 0},
             New Integer() {1, 0, 0, 1, 1},
-            New Integer() {3, 1, &H409, 1, 2},
-            New Integer() {3, 1, &H407, 1, 2},
-            New Integer() {3, 1, &H409, 4, 3},
-            New Integer() {3, 1, &H409, 6, 4}}
+            New Integer() {platform, encodingID, &H409, 1, 2},
+            New Integer() {platform, encodingID, &H407, 1, 2},
+            New Integer() {platform, encodingID, &H409, 4, 3},
+            New Integer() {platform, encodingID, &H409, 6, 4}}
         Dim name As New List(Of Byte)()
         Words(name, 0, records.Length, 6 + 12 * records.Length)
         Dim offsets = {0, 4, 8, 16, 34}
@@ -58,11 +58,12 @@ Public Class FontNameRandomizerTests
         Return CUInt(total And &HFFFFFFFFUL)
     End Function
 
-    <Fact>
-    Public Sub RandomizeReplacesNamesAndFixesChecksums()
+    ' Windows Unicode, Windows Symbol and Unicode 2.0 names are all UTF-16 big-endian.
+    <Theory, InlineData(3, 1), InlineData(3, 0), InlineData(0, 3)>
+    Public Sub RandomizeReplacesNamesAndFixesChecksums(ByVal platform As Integer, ByVal encodingID As Integer)
         ' Mac strings are read in the culture's ANSI code page; the invariant culture gives 1252.
         CultureInfo.CurrentCulture = CultureInfo.InvariantCulture
-        Dim font = BuildFont()
+        Dim font = BuildFont(platform, encodingID)
         Dim changes = FontNameRandomizer.Randomize(font)
 
         Dim change = Assert.Single(changes)
@@ -71,7 +72,7 @@ Public Class FontNameRandomizerTests
         ' The copyright keeps its bytes, so nothing is written over the Mac family after it.
         Assert.Equal(Encoding.Latin1.GetBytes("Café"), font.Skip(Storage).Take(4))
         Assert.Equal(change.Value, Encoding.ASCII.GetString(font, Storage + 4, 4))
-        ' The Windows family string is shared by two records and changed once.
+        ' The UTF-16 family string is shared by two records and changed once.
         Assert.Equal(change.Value, Encoding.BigEndianUnicode.GetString(font, Storage + 8, 8))
         Assert.Equal(change.Value & " Bold", Encoding.BigEndianUnicode.GetString(font, Storage + 16, 18))
         Assert.NotEqual("Test-Bold", Encoding.BigEndianUnicode.GetString(font, Storage + 34, 18))
