@@ -30,7 +30,7 @@ Public NotInheritable Class FontNameRandomizer
                     ' FindTableDirectory leaves the stream at the start of the matching directory
                     ' entry. This position is kept so the entry can be rewritten with the new
                     ' checksum.
-                    Dim nameHeaderPos = tbw.BaseStream.Position
+                    Dim dirPosition = tbw.BaseStream.Position
                     tbw.BaseStream.Seek(dir.uOffset, SeekOrigin.Begin)
                     Dim nameHeader = ObjectReader(Of TT_NAME_TABLE_HEADER).Read(tbw)
                     Dim randomkey = New Byte(15) {}
@@ -146,7 +146,7 @@ Public NotInheritable Class FontNameRandomizer
                     dir.uCheckSum = CalculateChecksum(tbw, dir.uLength)
 
                     ' Rewrite the directory
-                    tbw.BaseStream.Seek(nameHeaderPos, SeekOrigin.Begin)
+                    tbw.BaseStream.Seek(dirPosition, SeekOrigin.Begin)
                     ObjectWriter(Of TT_TABLE_DIRECTORY).Write(dir, tbw.BaseStream, False)
 
                     ' Write total checksum
