@@ -194,7 +194,6 @@ Public NotInheritable Class FontNameRandomizer
     Private Shared Function TransformString(ByVal str As String, ByVal key As Byte()) As String
         Static chars As String = "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ"
 
-        Dim mcc As Integer = 0
         Dim result As New StringBuilder()
         For i As Integer = 0 To str.Length - 1
             Dim tmp As Integer = Convert.ToInt32(str(i))
@@ -202,7 +201,6 @@ Public NotInheritable Class FontNameRandomizer
                 ' Characters above 255 are folded to one byte by XORing their high and low bytes,
                 ' e.g. U+4E2D gives &H4E Xor &H2D = &H63.
                 tmp = ((tmp And &HFF00) >> 8) Xor (tmp And &HFF)
-                mcc += 1
             End If
 
             ' The 16-byte key repeats every 16 characters. Equal input and key give equal output,
