@@ -184,7 +184,7 @@ Public NotInheritable Class FontNameRandomizer
         ' Key is (platform << 16) Or encoding, e.g. platform 3, encoding 1 gives &H30001. Matches
         ' are decoded as UTF-16 big-endian and every other pair as the current culture's ANSI code
         ' page, which .NET serves once its code-page provider is registered.
-        If Array.IndexOf(_unicodeIDs, Convert.ToUInt32(uPlatformID) << 16 Or Convert.ToUInt32(uEncodingID)) > -1 Then
+        If Array.IndexOf(_unicodeIDs, uPlatformID << 16 Or uEncodingID) > -1 Then
             Return Encoding.BigEndianUnicode
         End If
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
