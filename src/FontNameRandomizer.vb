@@ -196,19 +196,19 @@ Public NotInheritable Class FontNameRandomizer
 
         Dim result As New StringBuilder()
         For i As Integer = 0 To str.Length - 1
-            Dim tmp As Integer = Convert.ToInt32(str(i))
-            If tmp > 255 Then
+            Dim code As Integer = Convert.ToInt32(str(i))
+            If code > 255 Then
                 ' Characters above 255 are folded to one byte by XORing their high and low bytes,
                 ' e.g. U+4E2D gives &H4E Xor &H2D = &H63.
-                tmp = ((tmp And &HFF00) >> 8) Xor (tmp And &HFF)
+                code = ((code And &HFF00) >> 8) Xor (code And &HFF)
             End If
 
             ' The 16-byte key repeats every 16 characters. Equal input and key give equal output,
             ' so one family name always maps to the same letters.
-            tmp = tmp Xor key(i Mod key.Length)
+            code = code Xor key(i Mod key.Length)
             ' The value is 0 to 255, so Mod 52 always selects a letter. The output has as many
             ' characters as the input.
-            result.Append(chars(tmp Mod chars.Length))
+            result.Append(chars(code Mod chars.Length))
         Next
         Return result.ToString()
     End Function
